@@ -126,7 +126,7 @@ Public Class Database
         Return dsTable1.Tables(0).Copy
     End Function
     Public Shared Sub doQueryAsync(strSQL As String, Optional blnGooi As Boolean = True)
-        Dim connAsync As New SqlClient.SqlConnection(conn.ConnectionString & "Asynchronous Processing=true;")
+        Dim connAsync As New SqlClient.SqlConnection(conn.ConnectionString)
         If strSQL.ToUpper.IndexOf("SELECT") = 0 Then
             Try
                 Dim da As SqlDataAdapter = New SqlDataAdapter(strSQL, connAsync)

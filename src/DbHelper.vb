@@ -177,8 +177,7 @@ Public Class DbHelper
     End Function
 
     Public Shared Sub doQueryAsync(ByVal strSQL As String, Optional ByVal blnGooi As Boolean = True)
-        ' Appended as is, so the base connection string must end with a semicolon.
-        Dim connAsync As New SqlConnection(Database.conn.ConnectionString & "Asynchronous Processing=true;")
+        Dim connAsync As New SqlConnection(Database.conn.ConnectionString)
 
         If (strSQL.ToUpper().IndexOf("SELECT") = 0) Then
             Try

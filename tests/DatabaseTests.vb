@@ -140,3 +140,16 @@ Public Class DatabaseTests
         End If
     End Sub
 End Class
+
+Public Class AsyncQueryTests
+    <Fact>
+    Public Sub DoQueryAsync_HasChangedTheRowWhenItReturns()
+        Exec("DELETE FROM dwdCustomer WHERE strCustomerNo = @p0", "ASYNC")
+        Exec("INSERT INTO dwdCustomer (strCustomerNo, strCustomerName) VALUES (@p0, @p1)", "ASYNC", "Before")
+        Database.doQueryAsync("UPDATE dwdCustomer SET strCustomerName = 'Database' WHERE strCustomerNo = 'ASYNC'", False)
+        Assert.Equal("Database", Scalar("SELECT strCustomerName FROM dwdCustomer WHERE strCustomerNo = @p0", "ASYNC"))
+        DbHelper.doQueryAsync("UPDATE dwdCustomer SET strCustomerName = 'DbHelper' WHERE strCustomerNo = 'ASYNC'", False)
+        Assert.Equal("DbHelper", Scalar("SELECT strCustomerName FROM dwdCustomer WHERE strCustomerNo = @p0", "ASYNC"))
+        Exec("DELETE FROM dwdCustomer WHERE strCustomerNo = @p0", "ASYNC")
+    End Sub
+End Class
