@@ -162,7 +162,7 @@ Public Class OnconSurvey_Process
         Next
 
         Return "INSERT INTO stgOnconSurvey (strCustomerNo, strCustomerName, strBrand, blnDistribution, dblRSP, blnPermanentVisibility, blnTemporaryVisibility, blnDisplayOptic, blnDisplaySpeedRail, blnVisibleAccessories, blnVisibleClothing, blnVisibleMenu, blnVisibleSignage, strDateSurveyed, blnBrandedWallsMirrors, blnLightBoxes, blnFridges, blnBrandArea, blnPlinth, blnPerfectServeTools, blnGeneralVisibility) " &
-            "VALUES ('" & Database.CleanString(dr(0)) & "', '" & Database.CleanString(dr(1)) & "', '" & Database.CleanString(dr(2)) & "', " & dr(3) & ", " & dr(4) & "," & dr(5) & "," & dr(6) & ", 0, 0, 0, 0, 0, 0, '" & Database.CleanString(dr(7)) & "', 0, 0, 0, 0, 0, 0, 0)"
+            "VALUES ('" & Database.CleanString(dr(0)) & "', '" & dr(1) & "', '" & dr(2) & "', " & dr(3) & ", " & dr(4) & "," & dr(5) & "," & dr(6) & ", 0, 0, 0, 0, 0, 0, '" & Database.CleanString(dr(7)) & "', 0, 0, 0, 0, 0, 0, 0)"
     End Function
 
     Private Shared Function NumericField(value As String) As String
