@@ -31,8 +31,8 @@ Public Class ProjectFunctions
     End Function
 
     ''' <summary>
-    ''' The default table is stgJalroliaLog, but EmailLog reads only logJalrolia. Entries written
-    ''' here without a table name never reach the email.
+    ''' The default table is stgJalroliaLog. EmailLog reads logJalrolia, into which frmMain's Run
+    ''' moves the staging entries just before it mails the log.
     ''' </summary>
     Public Shared Sub WriteLog(ByVal LogType As String, ByVal ProcessName As String, ByVal ProcessEvent As String, ByVal Log As String, Optional ByVal blnEmailed As Integer = 0, Optional ByVal tblLog As String = "stgJalroliaLog")
         Dim strSql As String
@@ -59,7 +59,7 @@ Public Class ProjectFunctions
 
         Dim EmailTo As String
         Dim FromEmailID As String = ""
-        Dim SMTPClient As New System.Net.Mail.SmtpClient("smtp.office365.com", 587)
+        Dim SMTPClient As New System.Net.Mail.SmtpClient(My.Settings.SMTPServer, 587)
         SMTPClient.EnableSsl = True
         SMTPClient.UseDefaultCredentials = False
         SMTPClient.Credentials = New System.Net.NetworkCredential("smtp@company.example", "YOUR_SMTP_PASSWORD")
@@ -181,7 +181,7 @@ Public Class ProjectFunctions
 
         Dim MailMsg As System.Net.Mail.MailMessage
         Dim FromEmailID As String = ""
-        Dim SMTPClient As New System.Net.Mail.SmtpClient("smtp.office365.com", 587)
+        Dim SMTPClient As New System.Net.Mail.SmtpClient(My.Settings.SMTPServer, 587)
         SMTPClient.EnableSsl = True
         SMTPClient.UseDefaultCredentials = False
         SMTPClient.Credentials = New System.Net.NetworkCredential("smtp@company.example", "YOUR_SMTP_PASSWORD")

@@ -26,6 +26,8 @@ Public Class frmMain
         LogDWD()
         BackupMintPromos()
         EmailUnIinvoicedRequisitions()
+        Database.doQuery("INSERT INTO logJalrolia (strStamp, dtLog, strType, strProcess, strAction, txtLog, blnEmail) SELECT strStamp, dtLog, strType, strProcess, strAction, txtLog, blnEmail FROM stgJalroliaLog")
+        Database.doQuery("TRUNCATE TABLE stgJalroliaLog")
         EmailLog()
     End Sub
 

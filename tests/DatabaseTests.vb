@@ -30,6 +30,15 @@ Public Module TestDb
     Public Function Scalar(sql As String, ParamArray values As Object()) As Object
         Return Rows(sql, values).Rows(0)(0)
     End Function
+
+    ' The messages that the SMTP stand-in kept while the action ran.
+    Public Function NewMail(action As Action) As String()
+        Dim folder As String = Environment.GetEnvironmentVariable("ALNETOR_MAIL_DIR")
+        IO.Directory.CreateDirectory(folder)
+        Dim before As String() = IO.Directory.GetFiles(folder)
+        action()
+        Return IO.Directory.GetFiles(folder).Except(before).OrderBy(Function(f) f).Select(Function(f) IO.File.ReadAllText(f)).ToArray()
+    End Function
 End Module
 
 ' The database jobs, run against the SQL Server stand-in.

@@ -7,10 +7,11 @@ dotnet build stubs/AlneTorStubs.vbproj -v q -nologo
 dotnet build tests/AlneTor.Tests.vbproj -v q -nologo
 work=$(mktemp -d)
 export ALNETOR_MAIL_DIR="$work/mail"
-mono stubs/bin/Debug/net48/AlneTorStubs.exe "$work/test.sqlite" src/Schema.sql "$ALNETOR_MAIL_DIR" > "$work/stubs.log" 2>&1 &
+bash stubs/setup-cert.sh "$work/cert"
+mono stubs/bin/Debug/net48/AlneTorStubs.exe "$work/test.sqlite" src/Schema.sql "$ALNETOR_MAIL_DIR" "$work/cert/smtp.pfx" > "$work/stubs.log" 2>&1 &
 stubs=$!
 trap 'kill $stubs' EXIT
-for i in $(seq 100); do (echo > /dev/tcp/127.0.0.1/1433) 2>/dev/null && break; sleep 0.2; done
+for i in $(seq 100); do (echo > /dev/tcp/127.0.0.1/587) 2>/dev/null && break; sleep 0.2; done
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 cd tests/bin/Debug/net48
 status=0

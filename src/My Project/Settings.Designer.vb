@@ -74,6 +74,14 @@ Namespace My
                 Return CType(Me("EmailTorterio"), String)
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("localhost")>
+        Public ReadOnly Property SMTPServer() As String
+            Get
+                Return CType(Me("SMTPServer"), String)
+            End Get
+        End Property
     End Class
 End Namespace
 
