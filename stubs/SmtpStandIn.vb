@@ -3,7 +3,6 @@
 ' and AUTH LOGIN, accepts any login, and writes each message it receives, with its envelope
 ' recipients, to a file in the mail folder.
 Imports System.IO
-Imports System.Net
 Imports System.Net.Security
 Imports System.Net.Sockets
 Imports System.Security.Authentication
@@ -20,18 +19,7 @@ Public Class SmtpStandIn
         mailDir = folder
         Directory.CreateDirectory(folder)
         certificate = New X509Certificate2(pfxPath, "")
-        Dim listener As New TcpListener(IPAddress.Loopback, port)
-        listener.Start()
-        Dim t As New Thread(Sub()
-                                While True
-                                    Dim client As TcpClient = listener.AcceptTcpClient()
-                                    Dim ct As New Thread(Sub() Serve(client))
-                                    ct.IsBackground = True
-                                    ct.Start()
-                                End While
-                            End Sub)
-        t.IsBackground = True
-        t.Start()
+        Listen(port, AddressOf Serve)
     End Sub
 
     Private Shared Sub Serve(client As TcpClient)

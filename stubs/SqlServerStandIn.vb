@@ -4,7 +4,6 @@
 ' sp_executesql) and keeps its data in SQLite through Mono.Data.Sqlite. Only the T-SQL forms that
 ' AlneTor and its schema use are turned into SQLite's; every result is what SQLite computed.
 Imports System.IO
-Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
 Imports System.Text.RegularExpressions
@@ -27,18 +26,7 @@ Public Class SqlServerStandIn
                 If result.Failed Then Throw New InvalidDataException("Init script failed: " & result.LastError)
             Next
         End If
-        Dim listener As New TcpListener(IPAddress.Loopback, port)
-        listener.Start()
-        Dim t As New Thread(Sub()
-                                While True
-                                    Dim client As TcpClient = listener.AcceptTcpClient()
-                                    Dim ct As New Thread(Sub() Serve(client))
-                                    ct.IsBackground = True
-                                    ct.Start()
-                                End While
-                            End Sub)
-        t.IsBackground = True
-        t.Start()
+        Listen(port, AddressOf Serve)
     End Sub
 
     ' ---- TDS messages -------------------------------------------------------------------------
