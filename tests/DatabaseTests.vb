@@ -59,6 +59,7 @@ Public Class DatabaseTests
         Assert.Equal("TORTERIO", Database.getRow("SELECT * FROM mstCompany WHERE CompanyID = 1")("strCompany"))
         Assert.Equal(12, Database.countRows("SELECT * FROM mstPeriod WHERE strPeriod LIKE '2025%'"))
         Assert.Equal(12, DbHelper.countRows("SELECT * FROM mstPeriod WHERE strPeriod LIKE '2025%'"))
+        Assert.Equal("TORTERIO", ExtendedDatabase.getRow("SELECT strCompany FROM mstCompany WHERE CompanyID = 1")(0))
         Assert.Null(Database.getRow("SELECT * FROM noSuchTable"))
         Assert.Null(DbHelper.getRow("SELECT * FROM mstCompany WHERE CompanyID = -1"))
         Assert.Equal(0, Database.countRows("SELECT * FROM noSuchTable"))
