@@ -103,8 +103,6 @@ Public Class SqlServerStandIn
                             RunBatch(text, w)
                         Case &H3 ' RPC
                             RunRpc(payload, SkipHeaders(payload, version), w)
-                        Case &H6 ' attention
-                            w.Done(&H20, 0, False)
                         Case Else
                             w.ErrorToken(50000, "Unsupported message type " & msgType)
                             w.Done(2, 0, False)
@@ -147,8 +145,8 @@ Public Class SqlServerStandIn
             values.Add(New KeyValuePair(Of String, Object)(name, ReadTypedValue(p, pos, w.Version)))
         End While
         If procName.ToLower() <> "sp_executesql" Then
-            If procName.ToLower() <> "sp_reset_connection" Then w.ErrorToken(2812, "Could not find stored procedure '" & procName & "'.")
-            w.Done(If(procName.ToLower() = "sp_reset_connection", 0, 2), 0, False)
+            w.ErrorToken(2812, "Could not find stored procedure '" & procName & "'.")
+            w.Done(2, 0, False)
             Return
         End If
         Dim parms As New Dictionary(Of String, Object)
@@ -161,7 +159,7 @@ Public Class SqlServerStandIn
     Private Shared Function ReadTypedValue(p As Byte(), ByRef pos As Integer, version As Byte) As Object
         Dim type As Byte = p(pos) : pos += 1
         Select Case type
-            Case &HE7, &HEF, &HA7, &HAF ' nvarchar, nchar, varchar, char
+            Case &HE7, &HA7 ' nvarchar, varchar
                 pos += 2
                 If version >= &H71 Then pos += 5
                 Dim len As Integer = BitConverter.ToUInt16(p, pos) : pos += 2
@@ -169,45 +167,18 @@ Public Class SqlServerStandIn
                 Dim s As String = If(type >= &HE7, Encoding.Unicode.GetString(p, pos, len), Encoding.Default.GetString(p, pos, len))
                 pos += len
                 Return s
-            Case &H63, &H23 ' ntext, text
-                pos += 4
-                If version >= &H71 Then pos += 5
-                Dim len As Integer = BitConverter.ToInt32(p, pos) : pos += 4
-                If len < 0 Then Return DBNull.Value
-                Dim s As String = If(type = &H63, Encoding.Unicode.GetString(p, pos, len), Encoding.Default.GetString(p, pos, len))
-                pos += len
-                Return s
-            Case &H26, &H68, &H6D, &H6E ' intn, bitn, fltn, moneyn
+            Case &H26, &H68 ' intn, bitn
                 pos += 1
                 Dim len As Integer = p(pos) : pos += 1
                 Dim v As Object = DBNull.Value
-                If type = &H6D AndAlso len = 8 Then v = BitConverter.ToDouble(p, pos)
-                If type = &H6D AndAlso len = 4 Then v = CDbl(BitConverter.ToSingle(p, pos))
-                If type = &H26 OrElse type = &H68 Then
-                    Select Case len
-                        Case 1 : v = CLng(p(pos))
-                        Case 2 : v = CLng(BitConverter.ToInt16(p, pos))
-                        Case 4 : v = CLng(BitConverter.ToInt32(p, pos))
-                        Case 8 : v = BitConverter.ToInt64(p, pos)
-                    End Select
-                End If
-                If type = &H6E AndAlso len = 8 Then v = (CDbl(BitConverter.ToInt32(p, pos)) * 4294967296.0 + BitConverter.ToUInt32(p, pos + 4)) / 10000
-                If type = &H6E AndAlso len = 4 Then v = BitConverter.ToInt32(p, pos) / 10000
+                Select Case len
+                    Case 1 : v = CLng(p(pos))
+                    Case 2 : v = CLng(BitConverter.ToInt16(p, pos))
+                    Case 4 : v = CLng(BitConverter.ToInt32(p, pos))
+                    Case 8 : v = BitConverter.ToInt64(p, pos)
+                End Select
                 pos += len
                 Return v
-            Case &H6A, &H6C ' decimal, numeric
-                pos += 3
-                Dim len As Integer = p(pos - 3)
-                Dim scale As Integer = p(pos - 1)
-                Dim vlen As Integer = p(pos) : pos += 1
-                If vlen = 0 Then Return DBNull.Value
-                Dim mag As Decimal = 0
-                For i As Integer = vlen - 1 To 1 Step -1
-                    mag = mag * 256 + p(pos + i)
-                Next
-                Dim d As Double = CDbl(mag) / Math.Pow(10, scale) * If(p(pos) = 0, -1, 1)
-                pos += vlen
-                Return d
             Case Else
                 Throw New NotSupportedException("Unsupported parameter type 0x" & Hex(type))
         End Select
@@ -217,32 +188,11 @@ Public Class SqlServerStandIn
 
     Public Shared Sub RunBatch(batch As String, w As TokenWriter, Optional parms As Dictionary(Of String, Object) = Nothing)
         If Trace Then Console.Error.WriteLine("SQL> " & batch)
-        Dim m As Match = Regex.Match(batch, "^\s*(exec\s+)?sp_executesql\s+N'((?:[^']|'')*)'\s*(,\s*N'((?:[^']|'')*)')?\s*,?\s*(.*)$", RegexOptions.Singleline Or RegexOptions.IgnoreCase)
-        If m.Success Then
-            batch = m.Groups(2).Value.Replace("''", "'")
-            parms = New Dictionary(Of String, Object)
-            For Each pm As Match In Regex.Matches(m.Groups(5).Value, "(@\w+)\s*=\s*(N?'(?:[^']|'')*'|NULL|0x[0-9a-fA-F]*|[-+0-9.eE]+)", RegexOptions.IgnoreCase)
-                Dim v As String = pm.Groups(2).Value
-                If v.ToUpper() = "NULL" Then
-                    parms(pm.Groups(1).Value) = DBNull.Value
-                ElseIf v.EndsWith("'") Then
-                    parms(pm.Groups(1).Value) = v.Substring(v.IndexOf("'"c) + 1, v.Length - v.IndexOf("'"c) - 2).Replace("''", "'")
-                ElseIf v.StartsWith("0x") Then
-                    parms(pm.Groups(1).Value) = Convert.ToInt64(If(v.Length > 2, v.Substring(2), "0"), 16)
-                Else
-                    parms(pm.Groups(1).Value) = If(v.Contains(".") OrElse v.ToLower().Contains("e"), CObj(Double.Parse(v, Globalization.CultureInfo.InvariantCulture)), CObj(Long.Parse(v)))
-                End If
-            Next
-        End If
         Dim statements As List(Of String) = SplitStatements(batch)
         SyncLock dbLock
             For i As Integer = 0 To statements.Count - 1
                 Dim more As Boolean = i < statements.Count - 1
                 Dim sql As String = Translate(statements(i))
-                If sql = "" Then
-                    If Not more Then w.Done(0, 0, False)
-                    Continue For
-                End If
                 Try
                     Using cmd As New SqliteCommand(sql, db)
                         If parms IsNot Nothing Then
@@ -250,7 +200,7 @@ Public Class SqlServerStandIn
                                 If sql.Contains(kv.Key) Then cmd.Parameters.Add(New SqliteParameter(kv.Key, kv.Value))
                             Next
                         End If
-                        If Regex.IsMatch(sql, "^\s*(SELECT|WITH|PRAGMA)\b", RegexOptions.IgnoreCase) Then
+                        If Regex.IsMatch(sql, "^\s*SELECT\b", RegexOptions.IgnoreCase) Then
                             Using rdr = cmd.ExecuteReader()
                                 w.ResultSet(rdr)
                             End Using
@@ -298,7 +248,6 @@ Public Class SqlServerStandIn
                                                                            End Function)
         code = code.Trim()
         Const Opts As RegexOptions = RegexOptions.IgnoreCase Or RegexOptions.Singleline
-        If Regex.IsMatch(code, "^(exec\s+)?sp_reset_connection\b|^SET\s+\w+\s+(ON|OFF)$", Opts) Then Return ""
         code = Regex.Replace(code, "^TRUNCATE\s+TABLE\s+", "DELETE FROM ", Opts)
         code = Regex.Replace(code, "^SELECT\s+(.*?)\s+INTO\s+(\w+)\s+FROM\s", "CREATE TABLE $2 AS SELECT $1 FROM ", Opts)
         Dim top As Match = Regex.Match(code, "^SELECT\s+TOP\s+(\d+)\s+", Opts)
