@@ -21,9 +21,13 @@ Public Class Database
         Return NullToDefault(strUnClean, "").Replace("""", "'").Replace("'", "''").Trim
     End Function
 
-    Public Shared Function doQuery(strSQL As String)
+    Public Shared Function doQuery(strSQL As String, ParamArray values() As Object)
         Dim da As SqlDataAdapter = New SqlDataAdapter(strSQL, conn)
         Dim ds As New DataSet("QUERY") 'dataset
+        'values are the statement's parameters @p0, @p1, ...
+        For i As Integer = 0 To values.Length - 1
+            da.SelectCommand.Parameters.AddWithValue("@p" & i, values(i))
+        Next
         'Check whether query is SELECT type or not
         If strSQL.Trim.ToUpper.IndexOf("SELECT") = 0 Then
             Try
@@ -33,18 +37,14 @@ Public Class Database
             Catch ex As IndexOutOfRangeException
                 Return ds
             Catch ex As SqlClient.SqlException
-                If ex.ErrorCode = -2146232060 Then
-                    Return ds
-                Else
-
-                End If
+                Throw
             Catch ex As Exception
                 da.Fill(ds)
                 intRows = ds.Tables(0).Rows.Count
                 Return ds
             End Try
         Else 'insert, update, or delete
-            Dim cmd As New SqlCommand(strSQL, conn)
+            Dim cmd As SqlCommand = da.SelectCommand 'the same statement, with its parameters
             cmd.CommandTimeout = 0
             Try
                 If conn.State = ConnectionState.Open Then
@@ -85,7 +85,7 @@ Public Class Database
         dsTable1.Tables.Add(dsInput.Tables(0).Clone)
 
         'Find the keys
-        If key = "" Then
+        If CStr(key) = "" Then
             key = 0
         End If
         For i = 0 To dsInput.Tables(0).Rows.Count - 1
@@ -134,6 +134,9 @@ Public Class Database
             Catch ex As Exception
 
             End Try
+        ElseIf blnGooi Then
+            'Returns at once: the command runs to its end on a pool thread, which then closes the connection
+            Threading.Tasks.Task.Run(Sub() doQueryAsync(strSQL, False))
         Else
             Dim cmd As New SqlCommand(strSQL, connAsync)
             Dim i As Integer = 0
@@ -141,11 +144,9 @@ Public Class Database
                 connAsync.Open()
                 Dim devAsync As IAsyncResult = cmd.BeginExecuteNonQuery
                 While devAsync.IsCompleted = False
-                    If blnGooi Then Exit Sub
                     Threading.Thread.Sleep(10)
                 End While
                 i = cmd.EndExecuteNonQuery(devAsync)
-            Catch ex As Exception
             Finally
                 connAsync.Close()
             End Try
@@ -218,7 +219,7 @@ Public Class Database
                         lastKey = lastKey & row.item(rowHeading.Item(i))
                     Next
                 End If
-                drConstructor.Item(uniqueColumns(row.item(columnHeading))) = row.item(value(2))
+                drConstructor.Item(uniqueColumns(CStr(row.item(columnHeading)))) = row.item(value(2))
             Catch ex As Exception
 
             End Try

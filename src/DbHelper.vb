@@ -36,7 +36,7 @@ Public Class DbHelper
 
     Public Shared Function CleanString(strUnClean As String) As String
         Dim strClean As String
-        strUnClean = ValueOrDefault(strUnClean, "")
+        strUnClean = Database.NullToDefault(strUnClean, "")
         ' Double quotes become single quotes first so the next line doubles them too: say "hi"
         ' becomes say ''hi''.
         strClean = strUnClean.Replace("""", "'")
@@ -61,11 +61,8 @@ Public Class DbHelper
             Catch ex As System.IndexOutOfRangeException
                 Return ds
             Catch sqlex As SqlException
-                ' Only this error code yields a DataSet; other SQL errors fall through to the
-                ' final return of intRows.
-                If (sqlex.ErrorCode = -2146232060) Then
-                    Return ds
-                End If
+                ' SQL errors reach the caller.
+                Throw
             Catch ex As Exception
                 ' Other failures get one retry; a second failure reaches the caller.
                 da.Fill(ds)
@@ -131,7 +128,7 @@ Public Class DbHelper
         Dim drNew As DataRow
 
         'setup the empty array of values
-        If (key = "") Then key = 0
+        If (CStr(key) = "") Then key = 0
         dsOutput.Tables.Add(dsInput.Tables(0).Clone())
 
         'Loop through to create a unique list of rows
@@ -186,6 +183,10 @@ Public Class DbHelper
 
             Catch
             End Try
+        ElseIf (blnGooi = True) Then
+            ' Returns at once: the command runs to its end on a pool thread, which then closes
+            ' its connection.
+            Tasks.Task.Run(Sub() doQueryAsync(strSQL, False))
         Else
 
             Dim cm As SqlCommand = New SqlCommand(strSQL, connAsync)
@@ -193,23 +194,15 @@ Public Class DbHelper
             Dim ar As IAsyncResult
             Try
 
-                ' Errors are discarded; callers get neither a result nor an exception.
+                ' Errors reach the caller, which waits for the command.
                 connAsync.Open()
                 ar = cm.BeginExecuteNonQuery()
 
                 While Not ar.IsCompleted()
-                    ' When blnGooi is True the method returns while the command runs, and Finally
-                    ' closes connAsync at that point.
-                    If (blnGooi = True) Then
-                        Return
-                    End If
-
                     Thread.Sleep(10)
                 End While
                 lgResult = cm.EndExecuteNonQuery(ar)
 
-
-            Catch ex As Exception
 
             Finally
                 connAsync.Close()
@@ -325,7 +318,7 @@ Public Class DbHelper
                 End If
 
 
-                drhead.Item(cols(dr.item(columnHeading))) = dr.item(value(2))
+                drhead.Item(cols(CStr(dr.item(columnHeading)))) = dr.item(value(2))
             Catch
             End Try
         Next

@@ -116,7 +116,12 @@ Public Class Process
                 Exit Sub
         End Select
 
-        Fields = tfp.ReadFields()
+        Try
+            Fields = tfp.ReadFields()
+        Catch
+            tfp.Close()
+            Throw
+        End Try
         intImportCount += 1
 
         While Not tfp.endOfData And Not blnImportInterrupted
@@ -125,7 +130,8 @@ Public Class Process
                     Fields = tfp.ReadFields()
                     intImportCount += 1
                     strQuery = Me.sqlInsertStaging(Fields)
-                    Database.doQuery(strQuery)
+                    'The record's fields go with the statement as @p0, @p1, ...
+                    Database.doQuery(strQuery, Fields)
                 Catch ex As InvalidCastException
                     WriteLog("warning", Me.Name, "File Import", "Invalid record: [" & ex.Message & "] {" & intImportCount & "/" & Me.intRecordsTotal & "}", 0, "stgJalroliaLog")
                 Catch ex As SqlException

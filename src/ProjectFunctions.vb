@@ -134,6 +134,7 @@ Public Class ProjectFunctions
                     MailMsg = New System.Net.Mail.MailMessage(FromEmailID, EmailTo, "Jalrolia Daily 2 Log [" & Date.Now.ToString("u") & "]", strHTML)
                     MailMsg.IsBodyHtml = True
                     SMTPClient.Send(MailMsg)
+                    MailMsg.Dispose()
 
                     ' This is written with blnEmail = 1, so the send record itself is not reported
                     ' next time.
@@ -156,6 +157,7 @@ Public Class ProjectFunctions
                     MailMsg = New System.Net.Mail.MailMessage(FromEmailID, EmailTo, "Jalrolia Daily 2 Log [" & Date.Now.ToString("u") & "]", strHTML)
                     MailMsg.IsBodyHtml = True
                     SMTPClient.Send(MailMsg)
+                    MailMsg.Dispose()
 
                     WriteLog("debug", "Jalrolia Daily 2", "Email Log", "Email Sent: " & EmailTo, 1, "logJalrolia")
 
@@ -171,7 +173,7 @@ Public Class ProjectFunctions
             Database.doQuery("UPDATE logJalrolia SET blnEmail = -1 WHERE blnEmail = 0")
             WriteLog("error", "Jalrolia Daily 2", "Email Log", ex.Message & " :: " & ex.StackTrace, 0, "logJalrolia")
         Finally
-
+            SMTPClient.Dispose()
         End Try
 
     End Sub
@@ -206,7 +208,7 @@ Public Class ProjectFunctions
 "(SELECT refRequisitionID, SUM(dblTotal) AS TotalValue FROM fsrItem GROUP BY refRequisitionID) AS Item ON fsrRequisition.RequisitionID = Item.refRequisitionID LEFT OUTER JOIN " & _
 "dwdCustomer AS tShipTo ON fsrRequisition.strShipToAccount = tShipTo.strCustomerNo LEFT OUTER JOIN " & _
 "dwdCustomer AS tBillTo ON fsrRequisition.strBillToAccount = tBillTo.strCustomerNo" & _
-" WHERE (fsrRequestType.blnActive = 1) AND strStatus = 'Approved' AND (strInvoiceNumber IS NULL OR strInvoiceNumber = '') AND dtDate < '" & DaysCheck & "' ORDER BY fsrRequisition.dtDate DESC, mstUser.strUserName, fsrRequestType.strRequestType, fsrRequisition.strStatus, fsrRequisition.strBillToAccount, fsrRequisition.strShipToAccount")
+" WHERE (fsrRequestType.blnActive = 1) AND strStatus = 'Approved' AND (strInvoiceNumber IS NULL OR strInvoiceNumber = '') AND dtDate < @p0 ORDER BY fsrRequisition.dtDate DESC, mstUser.strUserName, fsrRequestType.strRequestType, fsrRequisition.strStatus, fsrRequisition.strBillToAccount, fsrRequisition.strShipToAccount", DaysCheck)
 
             If dsRequisitions.Tables.Count > 0 Then
                 strHTML &= "<BODY><style>body{ font-family: Arial; color: #333333; font-size: 11px;}</style><div style='border: 1px solid black; width: 100%;'><table width='100%' cellpadding='2' cellspacing='1' border='0' style='border: 1px solid maroon;'><tr bgcolor='#E0E0E0'><th nowrap><b>Pink Slip Number</b></th><th>Requested By</th><th>Date</th><th>Bill-To Account</th><th>Ship-To Account</th><th>Request Type</th><th>" &
@@ -243,10 +245,11 @@ Public Class ProjectFunctions
                     MailMsg.CC.Add(ccSecond)
 
                     SMTPClient.Send(MailMsg)
-
+                    MailMsg.Dispose()
                 End If
             End If
         End If
+        SMTPClient.Dispose()
 
 
     End Sub
@@ -271,8 +274,9 @@ Public Class ProjectFunctions
                     checkPeriod = New Duodecimal(dbPeriod.getPeriod)
                     ' Months before the fiscal start month belong to the fiscal year equal to the
                     ' calendar year, and later months to the next one. With a start month of 7,
-                    ' March 2024 is in fiscal 2024 and August 2024 in fiscal 2025.
-                    If dbPeriod.Month < CInt(drCompany.Item("strFYStart")) Then
+                    ' March 2024 is in fiscal 2024 and August 2024 in fiscal 2025. A fiscal year
+                    ' that starts in January is the calendar year.
+                    If dbPeriod.Month < CInt(drCompany.Item("strFYStart")) OrElse CInt(drCompany.Item("strFYStart")) = 1 Then
                         intFiscalYear = dbPeriod.Year
                     Else
                         intFiscalYear = dbPeriod.Year + 1

@@ -22,7 +22,7 @@ Public Class SystemFunctions
                     End If
                 Case 12
                     ' yyyyMMddHHmm
-                    dt = New DateTime(strDT.Substring(0, 4), strDT.Substring(4, 2), strDT.Substring(6, 2), strDT.Substring(8, 2), strDT.Substring(10, 2), 1)
+                    dt = New DateTime(strDT.Substring(0, 4), strDT.Substring(4, 2), strDT.Substring(6, 2), strDT.Substring(8, 2), strDT.Substring(10, 2), 0)
                     If format = "" Then
                         Return dt.ToString("d MMM yyyy HH:mm")
                     Else
@@ -66,7 +66,7 @@ Public Class SystemFunctions
         Dim rowCompany As Object = Database.getRow("SELECT * FROM mstCompany WHERE CompanyID = 1", False)
         Dim rowPeriod As Object = Database.getRow("SELECT * FROM mstPeriod WHERE strPeriod = '" & DateTime.Today.ToString("yyyyMM") & "'", False)
         If rowCompany("strFYStart") = "01" Then
-            Return New DateTime(rowPeriod("intFiscalYear"), 12, 1)
+            Return New DateTime(rowPeriod("intFiscalYear") - 1, 12, 1)
         Else
             Return New DateTime(rowPeriod("intFiscalYear") - 1, rowCompany("strFYEnd"), 1)
         End If

@@ -78,8 +78,8 @@ Public Class OffconSurvey_Process
             "blnLocation_JSDB_Next_To_White_JackDaniels, blnLocation_SocoLiquerCategory, blnLocation_Soco_Next_To_SpicedGold, " &
             "blnLocation_SocoWhiskeyCategory, blnLocation_TullamoreDew_Next_To_Jameson, blnDisplay_Pallet, blnDisplay_PDU" &
             ") " &
-            "VALUES ('" & dr(0) & "', '" & dr(1) & "', '" & dr(2) & "', '" & dr(3) & "', " & dr(4) & ", " & dr(5) & ", " & dr(6) & ", " & dr(7) & ", " & dr(8) & ", " & dr(9) & ", " & dr(10) & ", " & dr(11) & ", " & dr(12) & ", " &
-            "'" & dr(13) & "', " & dr(14) & ", " & dr(15) & ", " & dr(16) & ", " & dr(17) & ", " & dr(18) & ", " & dr(19) & ", " & dr(20) & ", " & dr(21) & ", " & dr(22) & ", " & dr(23) & ", " & dr(24) & ", " & dr(25) & ")"
+            "VALUES (@p0, '" & dr(1) & "', @p2, '" & dr(3) & "', " & dr(4) & ", " & dr(5) & ", " & dr(6) & ", " & dr(7) & ", " & dr(8) & ", " & dr(9) & ", " & dr(10) & ", " & dr(11) & ", " & dr(12) & ", " &
+            "@p13, " & dr(14) & ", " & dr(15) & ", " & dr(16) & ", " & dr(17) & ", " & dr(18) & ", " & dr(19) & ", " & dr(20) & ", " & dr(21) & ", " & dr(22) & ", " & dr(23) & ", " & dr(24) & ", " & dr(25) & ")"
 
     End Function
 
@@ -139,6 +139,7 @@ Public Class OnconSurvey_Process
             db.doQuery(dr.Item("memQuery"))
             WriteLog("info", Me.Name, "Process DataWarehouse", db.intRows & " record(s) Updated.", 0, "stgJalroliaLog")
         Catch ex As Exception
+            WriteLog("warning", Me.Name, "Process DataWarehouse", ex.Message & " :: " & ex.StackTrace, 0, "stgJalroliaLog")
         End Try
 
         dr = db.getRow("SELECT * FROM sysQuery WHERE ID = 24", False)
@@ -146,6 +147,7 @@ Public Class OnconSurvey_Process
             db.doQuery(dr.Item("memQuery"))
             WriteLog("info", Me.Name, "Process DataWarehouse", db.intRows & " record(s) Inserted.", 0, "stgJalroliaLog")
         Catch ex As Exception
+            WriteLog("warning", Me.Name, "Process DataWarehouse", ex.Message & " :: " & ex.StackTrace, 0, "stgJalroliaLog")
         End Try
 
     End Sub
@@ -220,6 +222,7 @@ Public Class RepCalls_Process
             db.doQuery(dr.Item("memQuery"))
             WriteLog("info", Me.Name, "Process DataWarehouse", db.intRows & " record(s) Updated.", 0, "stgJalroliaLog")
         Catch ex As Exception
+            WriteLog("warning", Me.Name, "Process DataWarehouse", ex.Message & " :: " & ex.StackTrace, 0, "stgJalroliaLog")
         End Try
 
         dr = db.getRow("SELECT * FROM sysQuery WHERE ID = 30", False)
@@ -227,6 +230,7 @@ Public Class RepCalls_Process
             db.doQuery(dr.Item("memQuery"))
             WriteLog("info", Me.Name, "Process DataWarehouse", db.intRows & " record(s) Inserted.", 0, "stgJalroliaLog")
         Catch ex As Exception
+            WriteLog("warning", Me.Name, "Process DataWarehouse", ex.Message & " :: " & ex.StackTrace, 0, "stgJalroliaLog")
         End Try
 
     End Sub
@@ -245,7 +249,7 @@ Public Class RepCalls_Process
         Next
 
         Return "INSERT INTO stgRepCalls(strDate, strRepName, RepID, strRegionDesc2, intAppointmentScheduled, intAppointmentOpen, intAppointmentCompleted, intAppointmentCompletedNoAccount, intAppointmentCancelled, intOutOfOfficeScheduled, intSpecialActivityScheduled, memOutOfOfficeDetails, memSpecialActivityDetails, intSurveyOn, intSurveyOff, intOrders) " &
-            "VALUES ('" & dr(0) & "', '" & dr(1) & "', '" & dr(2) & "', '" & dr(3) & "', " & dr(4) & ", " & dr(5) & ", " & dr(6) & ", " & dr(7) & ", " & dr(8) & ", " & dr(9) & ", " & dr(10) & ", '" & dr(11) & "', '" & dr(12) & "', " & dr(13) & ", " & dr(14) & ", " & dr(15) & ")"
+            "VALUES (@p0, '" & dr(1) & "', @p2, '" & dr(3) & "', " & dr(4) & ", " & dr(5) & ", " & dr(6) & ", " & dr(7) & ", " & dr(8) & ", " & dr(9) & ", " & dr(10) & ", '" & dr(11) & "', '" & dr(12) & "', " & dr(13) & ", " & dr(14) & ", " & dr(15) & ")"
     End Function
 
     Private Shared Function NumericField(value As String) As String
@@ -272,7 +276,7 @@ Public Class dataExport
     Public Sub New(table As DataTable, filename As String, Optional ep As Export_Process = Nothing, Optional ProcessName As String = "Export Class")
         Me.Filename = filename
         Me.DT = table
-        Me.intRecordsTotal = 0
+        Me.intRecordsTotal = Me.DT.Rows.Count
         Me.intRecordsExported = 0
         Me.intRecordsFail = Me.DT.Rows.Count
         Me.ProcessName = ProcessName
@@ -299,7 +303,7 @@ Public Class dataExport
                     I = I.Replace(",", "")
                     I = I.Replace("%", "")
                     I = I.Replace(";", "")
-
+                    I = I.Replace(delim, "")
 
                     sb.Append(H & I & H & delim)
                 Next
@@ -313,6 +317,7 @@ Public Class dataExport
         Next
 
         Me.intRecordsExported = intCounter
+        Me.intRecordsFail = Me.intRecordsTotal - intCounter
         Try
             My.Computer.FileSystem.WriteAllText(Me.Filename, sb.ToString, False, System.Text.Encoding.Default)
             Me.Message = "Export complete: " & Me.Filename

@@ -179,6 +179,13 @@ Public Class SqlServerStandIn
                 End Select
                 pos += len
                 Return v
+            Case &H6F ' datetimen: days since 1900-01-01, then 1/300 seconds; kept as the schema's text form
+                pos += 1
+                Dim len As Integer = p(pos) : pos += 1
+                If len = 0 Then Return DBNull.Value
+                Dim d As Date = New Date(1900, 1, 1).AddDays(BitConverter.ToInt32(p, pos)).AddMilliseconds(BitConverter.ToUInt32(p, pos + 4) * 10.0 / 3)
+                pos += len
+                Return d.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
             Case Else
                 Throw New NotSupportedException("Unsupported parameter type 0x" & Hex(type))
         End Select
@@ -192,12 +199,13 @@ Public Class SqlServerStandIn
         SyncLock dbLock
             For i As Integer = 0 To statements.Count - 1
                 Dim more As Boolean = i < statements.Count - 1
-                Dim sql As String = Translate(statements(i))
+                Dim sql As String = statements(i)
                 Try
+                    sql = Translate(sql)
                     Using cmd As New SqliteCommand(sql, db)
                         If parms IsNot Nothing Then
                             For Each kv In parms
-                                If sql.Contains(kv.Key) Then cmd.Parameters.Add(New SqliteParameter(kv.Key, kv.Value))
+                                If Regex.IsMatch(sql, kv.Key & "\b") Then cmd.Parameters.Add(New SqliteParameter(kv.Key, kv.Value))
                             Next
                         End If
                         If Regex.IsMatch(sql, "^\s*SELECT\b", RegexOptions.IgnoreCase) Then

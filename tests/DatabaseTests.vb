@@ -45,13 +45,15 @@ End Module
 Public Class DatabaseTests
 
     <Fact>
-    Public Sub DoQuery_SelectGivesADataSetAndUpdateItsRowCount()
+    Public Sub DoQuery_SelectGivesADataSetUpdateItsRowCountAndAFailedSelectThrows()
         Dim ds As DataSet = Database.doQuery("SELECT strPeriod, intFiscalYear FROM mstPeriod WHERE strPeriod = '202607'")
         Assert.Equal(1, ds.Tables(0).Rows.Count)
         Assert.Equal(2027L, ds.Tables(0).Rows(0)("intFiscalYear"))
         Assert.Equal(1, Database.doQuery("UPDATE mstPeriod SET strMonth = 'July' WHERE strPeriod = '202607'"))
         Assert.Equal(0, DbHelper.doQuery("UPDATE mstPeriod SET strMonth = 'July' WHERE strPeriod = '190001'"))
         Assert.Equal("July", CType(DbHelper.doQuery("SELECT strMonth FROM mstPeriod WHERE strPeriod = '202607'"), DataSet).Tables(0).Rows(0)(0))
+        Assert.Throws(Of SqlException)(Function() Database.doQuery("SELECT * FROM noSuchTable"))
+        Assert.Throws(Of SqlException)(Function() DbHelper.doQuery("SELECT * FROM noSuchTable"))
     End Sub
 
     <Fact>
@@ -82,6 +84,13 @@ Public Class DatabaseTests
             Assert.Equal({"C2", "3", "0"}, dt.Rows(1).ItemArray.Select(Function(v) CStr(v)))
         Next
         Exec("DELETE FROM dwfOnconPromo")
+        ' Whole-number headings name their columns too.
+        Dim sql As String = "SELECT intCalendarMonth, intCalendarYear, intFiscalYear FROM mstPeriod WHERE intCalendarMonth = 1 AND intCalendarYear < 2027 ORDER BY intCalendarMonth, intCalendarYear"
+        Dim fiscal As New Collection From {"MAX(intFiscalYear)", "intFiscalYear"}
+        For Each ds As DataSet In {Database.doQueryXTab(sql, New Collection From {"intCalendarMonth"}, "intCalendarYear", fiscal),
+                                   DbHelper.doQueryXTab(sql, New Collection From {"intCalendarMonth"}, "intCalendarYear", fiscal)}
+            Assert.Equal({"1", "2025", "2026"}, ds.Tables(0).Rows(0).ItemArray.Select(Function(v) CStr(v)))
+        Next
     End Sub
 
     <Fact>
@@ -132,6 +141,22 @@ Public Class DatabaseTests
         Assert.Equal(New Date(fiscalYear - 1, 6, 1), SystemFunctions.getLastCompletedFiscalEnd())
     End Sub
 
+    <Fact>
+    Public Sub LastCompletedFiscalYear_StartingInJanuaryIsLastCalendarYear()
+        Dim current As String = Date.Today.ToString("yyyyMM")
+        Try
+            Exec("UPDATE mstCompany SET strFYStart = '01', strFYEnd = '12'")
+            Exec("DELETE FROM mstPeriod WHERE strPeriod >= @p0", current)
+            CheckPeriods()
+            Assert.Equal(New Date(Date.Today.Year - 1, 1, 1), SystemFunctions.getLastCompletedFiscalStart())
+            Assert.Equal(New Date(Date.Today.Year - 1, 12, 1), SystemFunctions.getLastCompletedFiscalEnd())
+        Finally
+            Exec("UPDATE mstCompany SET strFYStart = '07', strFYEnd = '06'")
+            Exec("DELETE FROM mstPeriod WHERE strPeriod >= @p0", current)
+            CheckPeriods()
+        End Try
+    End Sub
+
     ' Run by .ci/run under faketime on a Monday and on a Tuesday.
     <Fact, Trait("Weekday", "yes")>
     Public Sub BackupMintPromos_CopiesThePromosOnMondaysOnly()
@@ -160,6 +185,15 @@ Public Class AsyncQueryTests
         Assert.Equal("Database", Scalar("SELECT strCustomerName FROM dwdCustomer WHERE strCustomerNo = @p0", "ASYNC"))
         DbHelper.doQueryAsync("UPDATE dwdCustomer SET strCustomerName = 'DbHelper' WHERE strCustomerNo = 'ASYNC'", False)
         Assert.Equal("DbHelper", Scalar("SELECT strCustomerName FROM dwdCustomer WHERE strCustomerNo = @p0", "ASYNC"))
+        ' By default they return at once, and the command still runs to its end.
+        Database.doQueryAsync("UPDATE dwdCustomer SET strCustomerName = 'Later' WHERE strCustomerNo = 'ASYNC'")
+        DbHelper.doQueryAsync("INSERT INTO dwdCustomer (strCustomerNo, strCustomerName) VALUES ('ASYNC2', 'Later')")
+        For i As Integer = 1 To 100
+            If Database.countRows("SELECT * FROM dwdCustomer WHERE strCustomerName = 'Later'") = 2 Then Exit For
+            Threading.Thread.Sleep(50)
+        Next
+        Assert.Equal(2, Database.countRows("SELECT * FROM dwdCustomer WHERE strCustomerName = 'Later'"))
+        Exec("DELETE FROM dwdCustomer WHERE strCustomerNo = @p0", "ASYNC2")
         Exec("DELETE FROM dwdCustomer WHERE strCustomerNo = @p0", "ASYNC")
     End Sub
 End Class

@@ -87,18 +87,22 @@ Public Class HelperTests
 
     <Fact>
     Public Sub MergeDataSets_OneRowPerKeyRenumberedWithTheLaterValueWinning()
-        Dim merged As DataTable = Database.MergeDataSets(Sample(), "Key")
-        Assert.Equal(2, merged.Rows.Count)
-        Assert.Equal({"1", "K1", 0.0, "y"}, merged.Rows(0).ItemArray)
-        Assert.Equal({"2", "K2", 0.0, "x"}, merged.Rows(1).ItemArray)
+        For Each key As Object In {"Key", 1}
+            Dim merged As DataTable = Database.MergeDataSets(Sample(), key)
+            Assert.Equal(2, merged.Rows.Count)
+            Assert.Equal({"1", "K1", 0.0, "y"}, merged.Rows(0).ItemArray)
+            Assert.Equal({"2", "K2", 0.0, "x"}, merged.Rows(1).ItemArray)
+        Next
     End Sub
 
     <Fact>
     Public Sub MergeDataSets_DbHelperSkipsALaterZero()
-        Dim merged As DataTable = DbHelper.MergeDataSets(Sample(), "Key")
-        Assert.Equal(2, merged.Rows.Count)
-        Assert.Equal({"1", "K1", 1.0, "y"}, merged.Rows(0).ItemArray)
-        Assert.Equal({"2", "K2", 0.0, "x"}, merged.Rows(1).ItemArray)
+        For Each key As Object In {"Key", 1}
+            Dim merged As DataTable = DbHelper.MergeDataSets(Sample(), key)
+            Assert.Equal(2, merged.Rows.Count)
+            Assert.Equal({"1", "K1", 1.0, "y"}, merged.Rows(0).ItemArray)
+            Assert.Equal({"2", "K2", 0.0, "x"}, merged.Rows(1).ItemArray)
+        Next
     End Sub
 
     <Fact>
@@ -106,6 +110,7 @@ Public Class HelperTests
         Assert.Equal("say ''hi'' it''s", Database.CleanString(" say ""hi"" it's "))
         Assert.Equal("say ''hi'' it''s", DbHelper.CleanString(" say ""hi"" it's "))
         Assert.Equal("", Database.CleanString(Nothing))
+        Assert.Equal("0", DbHelper.CleanString("0"))
     End Sub
 
     <Fact>

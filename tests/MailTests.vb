@@ -36,7 +36,15 @@ Public Class MailTests
                  CInt(r(0)), r(1), Date.Now.AddDays(-CInt(r(2))).ToString("yyyy-MM-dd HH:mm:ss"), r(3))
         Next
         Exec("INSERT INTO fsrItem (refRequisitionID, strItem, dblTotal) VALUES (1, @p0, 12.5)", "Bottle")
-        Dim mails As String() = NewMail(AddressOf EmailUnIinvoicedRequisitions)
+        ' The cutoff date reaches the server whole under a day-first culture too.
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Dim mails As String()
+        Try
+            mails = NewMail(AddressOf EmailUnIinvoicedRequisitions)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
         If Date.Today.DayOfWeek <> DayOfWeek.Monday Then
             Assert.Empty(mails)
             Return
