@@ -199,9 +199,8 @@ Public Class SqlServerStandIn
         SyncLock dbLock
             For i As Integer = 0 To statements.Count - 1
                 Dim more As Boolean = i < statements.Count - 1
-                Dim sql As String = statements(i)
+                Dim sql As String = Translate(statements(i))
                 Try
-                    sql = Translate(sql)
                     Using cmd As New SqliteCommand(sql, db)
                         If parms IsNot Nothing Then
                             For Each kv In parms
