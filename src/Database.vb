@@ -125,7 +125,7 @@ Public Class Database
         Next
         Return dsTable1.Tables(0).Copy
     End Function
-    Public Shared Sub doQueryAsync(strSQL As String, Optional blnGooi As Boolean = True)
+    Public Shared Sub doQueryAsync(strSQL As String, Optional blnFireAndForget As Boolean = True)
         Dim connAsync As New SqlClient.SqlConnection(conn.ConnectionString)
         If strSQL.ToUpper.IndexOf("SELECT") = 0 Then
             Try
@@ -134,19 +134,18 @@ Public Class Database
             Catch ex As Exception
 
             End Try
-        ElseIf blnGooi Then
+        ElseIf blnFireAndForget Then
             'Returns at once: the command runs to its end on a pool thread, which then closes the connection
             Threading.Tasks.Task.Run(Sub() doQueryAsync(strSQL, False))
         Else
             Dim cmd As New SqlCommand(strSQL, connAsync)
-            Dim i As Integer = 0
             Try
                 connAsync.Open()
-                Dim devAsync As IAsyncResult = cmd.BeginExecuteNonQuery
-                While devAsync.IsCompleted = False
+                Dim asyncResult As IAsyncResult = cmd.BeginExecuteNonQuery
+                While asyncResult.IsCompleted = False
                     Threading.Thread.Sleep(10)
                 End While
-                i = cmd.EndExecuteNonQuery(devAsync)
+                cmd.EndExecuteNonQuery(asyncResult)
             Finally
                 connAsync.Close()
             End Try

@@ -173,7 +173,7 @@ Public Class DbHelper
         Return dsOutput.Tables(0).Copy
     End Function
 
-    Public Shared Sub doQueryAsync(ByVal strSQL As String, Optional ByVal blnGooi As Boolean = True)
+    Public Shared Sub doQueryAsync(ByVal strSQL As String, Optional ByVal blnFireAndForget As Boolean = True)
         Dim connAsync As New SqlConnection(Database.conn.ConnectionString)
 
         If (strSQL.ToUpper().IndexOf("SELECT") = 0) Then
@@ -183,14 +183,13 @@ Public Class DbHelper
 
             Catch
             End Try
-        ElseIf (blnGooi = True) Then
+        ElseIf (blnFireAndForget = True) Then
             ' Returns at once: the command runs to its end on a pool thread, which then closes
             ' its connection.
             Tasks.Task.Run(Sub() doQueryAsync(strSQL, False))
         Else
 
             Dim cm As SqlCommand = New SqlCommand(strSQL, connAsync)
-            Dim lgResult As Integer = 0
             Dim ar As IAsyncResult
             Try
 
@@ -201,7 +200,7 @@ Public Class DbHelper
                 While Not ar.IsCompleted()
                     Thread.Sleep(10)
                 End While
-                lgResult = cm.EndExecuteNonQuery(ar)
+                cm.EndExecuteNonQuery(ar)
 
 
             Finally
