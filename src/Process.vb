@@ -219,7 +219,6 @@ Public Class Process
         Dim row As DataRow
         Dim ds As DataSet = Database.doQuery(strQuery)
         For Each row In ds.Tables(0).Rows
-            strKey = ""
             strKey = String.Join("', '", row.ItemArray)
             WriteLog("warning", Me.Name, "Duplicate Records", "Duplicate records on PK found: '" & strKey & "' [" & String.Join(", ", Me.PK) & "]", 0, "stgJalroliaLog")
         Next
@@ -227,13 +226,11 @@ Public Class Process
 
     ' MARK FOR DELETION
     Public Sub SetDeletes(strDateSelector As String, blnPartialImport As Boolean)
-        Dim strQuery As String = ""
         If blnPartialImport = True Then
             Exit Sub
         End If
         Dim row As DataRow
         Dim ds As DataSet = Database.doQuery("SELECT " & strDateSelector & " as strPeriod FROM " & Me.tblStaging & " GROUP BY " & strDateSelector & " ")
-        Dim db As New Database
         For Each row In ds.Tables(0).Rows
             Database.doQuery("UPDATE " & Me.tblDwf & " SET blnDelete = 1 WHERE strPeriod = '" & row("strPeriod").ToString().Replace("'", "''") & "' AND blnDelete = 0")
             WriteLog("debug", Me.Name, "DW pre-delete", "blnDelete set for " & row("strPeriod") & " {#" & Database.intRows & " records}", 0, "stgJalroliaLog")
@@ -241,7 +238,6 @@ Public Class Process
 
     End Sub
     Public Sub DeleteDW()
-        Dim db As New Database
         Database.doQuery("DELETE FROM " & Me.tblDwf & " WHERE blnDelete = 1")
         WriteLog("info", Me.Name, "Process DataWarehouse", Database.intRows & " record(s) Deleted.", 0, "stgJalroliaLog")
     End Sub

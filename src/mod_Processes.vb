@@ -36,21 +36,20 @@ Public Class OffconSurvey_Process
     End Sub
 
     Public Sub ProcessDW()
-        Dim db As New Database()
         Dim dr As DataRow
 
-        dr = db.getRow("SELECT * FROM sysQuery WHERE ID = 21", False)
+        dr = Database.getRow("SELECT * FROM sysQuery WHERE ID = 21", False)
         Try
-            db.doQuery(dr.Item("memQuery"))
-            WriteLog("info", Me.Name, "Process DataWarehouse", db.intRows & " record(s) Updated.", 0, "stgJalroliaLog")
+            Database.doQuery(dr.Item("memQuery"))
+            WriteLog("info", Me.Name, "Process DataWarehouse", Database.intRows & " record(s) Updated.", 0, "stgJalroliaLog")
         Catch ex As Exception
             WriteLog("warning", Me.Name, "Process DataWarehouse", ex.Message & " :: " & ex.StackTrace, 0, "stgJalroliaLog")
         End Try
 
-        dr = db.getRow("SELECT * FROM sysQuery WHERE ID = 22", False)
+        dr = Database.getRow("SELECT * FROM sysQuery WHERE ID = 22", False)
         Try
-            db.doQuery(dr.Item("memQuery"))
-            WriteLog("info", Me.Name, "Process DataWarehouse", db.intRows & " record(s) Inserted.", 0, "stgJalroliaLog")
+            Database.doQuery(dr.Item("memQuery"))
+            WriteLog("info", Me.Name, "Process DataWarehouse", Database.intRows & " record(s) Inserted.", 0, "stgJalroliaLog")
         Catch ex As Exception
             WriteLog("warning", Me.Name, "Process DataWarehouse", ex.Message & " :: " & ex.StackTrace, 0, "stgJalroliaLog")
         End Try
@@ -131,21 +130,20 @@ Public Class OnconSurvey_Process
     End Sub
 
     Public Sub ProcessDW()
-        Dim db As New Database()
         Dim dr As DataRow
 
-        dr = db.getRow("SELECT * FROM sysQuery WHERE ID = 23", False)
+        dr = Database.getRow("SELECT * FROM sysQuery WHERE ID = 23", False)
         Try
-            db.doQuery(dr.Item("memQuery"))
-            WriteLog("info", Me.Name, "Process DataWarehouse", db.intRows & " record(s) Updated.", 0, "stgJalroliaLog")
+            Database.doQuery(dr.Item("memQuery"))
+            WriteLog("info", Me.Name, "Process DataWarehouse", Database.intRows & " record(s) Updated.", 0, "stgJalroliaLog")
         Catch ex As Exception
             WriteLog("warning", Me.Name, "Process DataWarehouse", ex.Message & " :: " & ex.StackTrace, 0, "stgJalroliaLog")
         End Try
 
-        dr = db.getRow("SELECT * FROM sysQuery WHERE ID = 24", False)
+        dr = Database.getRow("SELECT * FROM sysQuery WHERE ID = 24", False)
         Try
-            db.doQuery(dr.Item("memQuery"))
-            WriteLog("info", Me.Name, "Process DataWarehouse", db.intRows & " record(s) Inserted.", 0, "stgJalroliaLog")
+            Database.doQuery(dr.Item("memQuery"))
+            WriteLog("info", Me.Name, "Process DataWarehouse", Database.intRows & " record(s) Inserted.", 0, "stgJalroliaLog")
         Catch ex As Exception
             WriteLog("warning", Me.Name, "Process DataWarehouse", ex.Message & " :: " & ex.StackTrace, 0, "stgJalroliaLog")
         End Try
@@ -214,21 +212,20 @@ Public Class RepCalls_Process
     End Sub
 
     Public Sub ProcessDW()
-        Dim db As New Database()
         Dim dr As DataRow
 
-        dr = db.getRow("SELECT * FROM sysQuery WHERE ID = 29", False)
+        dr = Database.getRow("SELECT * FROM sysQuery WHERE ID = 29", False)
         Try
-            db.doQuery(dr.Item("memQuery"))
-            WriteLog("info", Me.Name, "Process DataWarehouse", db.intRows & " record(s) Updated.", 0, "stgJalroliaLog")
+            Database.doQuery(dr.Item("memQuery"))
+            WriteLog("info", Me.Name, "Process DataWarehouse", Database.intRows & " record(s) Updated.", 0, "stgJalroliaLog")
         Catch ex As Exception
             WriteLog("warning", Me.Name, "Process DataWarehouse", ex.Message & " :: " & ex.StackTrace, 0, "stgJalroliaLog")
         End Try
 
-        dr = db.getRow("SELECT * FROM sysQuery WHERE ID = 30", False)
+        dr = Database.getRow("SELECT * FROM sysQuery WHERE ID = 30", False)
         Try
-            db.doQuery(dr.Item("memQuery"))
-            WriteLog("info", Me.Name, "Process DataWarehouse", db.intRows & " record(s) Inserted.", 0, "stgJalroliaLog")
+            Database.doQuery(dr.Item("memQuery"))
+            WriteLog("info", Me.Name, "Process DataWarehouse", Database.intRows & " record(s) Inserted.", 0, "stgJalroliaLog")
         Catch ex As Exception
             WriteLog("warning", Me.Name, "Process DataWarehouse", ex.Message & " :: " & ex.StackTrace, 0, "stgJalroliaLog")
         End Try
