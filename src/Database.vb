@@ -100,7 +100,6 @@ Public Class Database
 
         'Create the prototype row
         ReDim strInput(strKeys.Count - 1, dsInput.Tables(0).Columns.Count - 1)
-        Dim strPrototypeRow As String() = New String(dsInput.Tables(0).Columns.Count - 1) {}
         For i = 0 To dsInput.Tables(0).Rows.Count - 1
             'New Primary Key
             For ii As Integer = 0 To dsTable1.Tables(0).Columns.Count - 1

@@ -123,7 +123,6 @@ Public Class DbHelper
     Public Shared Function MergeDataSets(ByVal dsInput As DataSet, Optional key As Object = "") As DataTable
         Dim dsOutput As DataSet = New DataSet
         Dim arrData(0, dsInput.Tables(0).Columns.Count - 1) As String
-        Dim arrCols() As String
         Dim arrRows(0) As String
         Dim drNew As DataRow
 
@@ -144,7 +143,6 @@ Public Class DbHelper
         'Loop though and create an empty array to populate
         If (arrRows(arrRows.Count - 1) = Nothing) Then ReDim Preserve arrRows(arrRows.Count - 2)
         ReDim arrData(arrRows.Count - 1, dsInput.Tables(0).Columns.Count - 1)
-        ReDim arrCols(dsInput.Tables(0).Columns.Count - 1)
 
         'now that we have a row wise array, we can force data into it
         For i = 0 To dsInput.Tables(0).Rows.Count - 1
@@ -163,7 +161,7 @@ Public Class DbHelper
                 If (dsOutput.Tables(0).Columns(c).DataType.Name = "String") Then
                     drNew.Item(c) = ValueOrDefault(arrData(r, c), "")
                 Else
-                    drNew.Item(c) = ValueOrDefault(arrData(r, c), CDbl(0))
+                    drNew.Item(c) = ValueOrDefault(arrData(r, c), 0.0)
                 End If
             Next
             dsOutput.Tables(0).Rows.Add(drNew)
@@ -212,7 +210,7 @@ Public Class DbHelper
 
     Public Shared Function CleanData(ByVal dr As DataRow) As DataRow
         For i = 0 To dr.ItemArray.Count - 1
-            dr.Item(i) = ValueOrDefault(dr.Item(i), CDbl(0))
+            dr.Item(i) = ValueOrDefault(dr.Item(i), 0.0)
         Next
         Return dr
     End Function
@@ -233,7 +231,7 @@ Public Class DbHelper
     ''' </summary>
     Public Shared Function doQueryXTab(ByVal sql As String, ByVal rowHeading As Collection, ByVal columnHeading As String, ByVal value As Collection, Optional ByVal rowHeadingAlias As Collection = Nothing) As DataSet
         Dim cols As Collection = New Collection
-        Dim dsSource As DataSet = CType(Database.doQuery(sql), DataSet)
+        Dim dsSource As DataSet = Database.doQuery(sql)
         Dim dtblHead As DataTable
         Dim drhead As DataRow
         Dim strSelect As String = "SELECT "
@@ -296,7 +294,7 @@ Public Class DbHelper
         strSelect = strSelect & strFrom & " WHERE 1=0 GROUP BY " & keys
 
 
-        ds = CType(Database.doQuery(strSelect), DataSet)
+        ds = Database.doQuery(strSelect)
         dtblHead = ds.Tables(0)
 
         For Each dr As Object In dsSource.Tables(0).Rows
