@@ -26,9 +26,8 @@ Public Class Export_Process
         Me.Filename = Filename
         Me.Path = Path
         Me.SQL = strSQL
-        ' intRecordsExported is still 0 here, and in VB 0 = Nothing is True, so intRecordsTotal
-        ' always starts at -1, meaning "count unknown".
-        Me.intRecordsTotal = If(Me.intRecordsExported = Nothing, -1, Nothing)
+        ' -1 means the count is not known yet.
+        Me.intRecordsTotal = -1
         Me.doProcess = True
     End Sub
 

@@ -199,8 +199,7 @@ Public Class ProjectFunctions
         ' are listed.
         DaysCheck = Date.Now.AddDays(-14)
 
-        ' DayOfWeek.ToString returns the enum name, so the comparison does not depend on culture.
-        If Date.Parse(Date.Now).DayOfWeek.ToString = "Monday" Then
+        If Date.Now.DayOfWeek = DayOfWeek.Monday Then
             dsRequisitions = Database.doQuery("SELECT fsrRequisition.RequisitionID, strPinkSlipNumber, mstUser.strUserName, fsrRequestType.strRequestType, LEFT(CONVERT(varchar(24),fsrRequisition.dtDate,120), 10)  AS dtDate, fsrRequisition.strRegion," & _
 "fsrRequisition.strExpense,ISNULL(tBillTo.strCustomerName, '') AS strBillToAccount,  ISNULL(tShipTo.strCustomerName, '') AS strShipToAccount, fsrRequisition.strContactPerson ,fsrRequisition.txtRequestDetail, fsrRequisition.strContactNumber, " & _
 "fsrRequisition.blnDelivery, fsrRequisition.strStatus, fsrRequisition.strInvoiceNumber, fsrRequisition.dtLastEdit, fsrRequisition.strAuthorizedBy, Item.TotalValue FROM fsrRequisition INNER JOIN " & _
