@@ -1,6 +1,3 @@
-#Region "Imports"
-#End Region
-
 ''' <summary>
 ''' Represents a month as a count of months (year * 12 + month - 1), with difference and addition helpers.
 ''' </summary>

@@ -80,12 +80,12 @@ Public Class SystemFunctions
         Return "#" & Hex(colourR + 200) & Hex(colourG + 200) & Hex(colourB + 200)
     End Function
     Shared Function getHexColourString(strSting As String) As String
-        Dim intPoint As Double = 1
+        Dim dblPoint As Double = 1
         Dim arrChars() As Char = strSting.ToCharArray()
         For Each c As Char In arrChars
-            intPoint = intPoint + Asc(c)
+            dblPoint = dblPoint + Asc(c)
         Next
-        intPoint = intPoint * Math.PI * 100000
-        Return getHexColour(intPoint.ToString)
+        dblPoint = dblPoint * Math.PI * 100000
+        Return getHexColour(dblPoint.ToString)
     End Function
 End Class
